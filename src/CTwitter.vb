@@ -86,12 +86,13 @@ Public Class CTwitter
                           tw.IncludeEntities = True And tw.IncludeRetweets = True
 
             ' Count = 1 asks for a single status. If none comes back, the result is an empty
-            ' QuareraTweet with Text Nothing, and ID is never set by this method.
+            ' QuareraTweet with Text Nothing.
             For Each tweet In results
                 Dim QuareraTweet As New QuareraTweet
                 QuareraTweet.DateCreated = tweet.CreatedAt.ToLocalTime
                 QuareraTweet.Text = tweet.Text
                 QuareraTweet.User = tweet.ScreenName
+                QuareraTweet.ID = tweet.StatusID
                 GetLatestTweet = QuareraTweet
             Next
 
@@ -116,8 +117,8 @@ Public Class CTwitter
     ''' <remarks></remarks>
     Public Function GetLatestDirectMessage(ByVal UserName As String) As QuareraTweet
 
-        ' No context is created here. This relies on the one left by an earlier call such as
-        ' GetTweetsSinceID, and any failure reaches the caller because there is no handler.
+        ' Any failure reaches the caller because there is no handler.
+        _TwitterContext = New TwitterContext(_TwitterAuthoriser)
         Dim DMs As List(Of DirectMessage) = (From dm In _TwitterContext.DirectMessage
                           Where dm.Count = 1 And dm.Type = DirectMessageType.SentTo And dm.IncludeEntities = True And
                                 dm.SenderScreenName = UserName).ToList
@@ -226,9 +227,9 @@ Public Class CTwitter
     Public Function GetDirectMessages(ByVal UserName As String, ByVal SinceTweetID As String) As List(Of QuareraTweet)
         Dim QuareraTweets As New List(Of QuareraTweet)
 
-        ' Same precondition as GetLatestDirectMessage. When called from GetTweetsSinceID, an
-        ' exception here is caught there, and the tweets already gathered are returned without any
-        ' messages.
+        ' When called from GetTweetsSinceID, an exception here is caught there, and the tweets
+        ' already gathered are returned without any messages.
+        _TwitterContext = New TwitterContext(_TwitterAuthoriser)
         Dim DMs As List(Of DirectMessage) = (From dm In _TwitterContext.DirectMessage
                                              Where dm.Type = DirectMessageType.SentTo And dm.IncludeEntities = True And
                                                      dm.SenderScreenName = UserName And dm.SinceID > SinceTweetID

@@ -292,7 +292,7 @@ Public Class frmMain
         ListFeeds()
 
         ___PSDebug.Append("Getting timer delay", DebugMode.Normal, DebugIndent.None)
-        tmrPoll.Interval = GetTimerDelay(_TwitterFeeds.Count, Val(My.Computer.Registry.LocalMachine.GetValue("SOFTWARE\PrinoVik\Myriad News v4\Capture\Twitter\MaxTwitterRequestsPerQuarterHour", 150)))
+        tmrPoll.Interval = GetTimerDelay(_TwitterFeeds.Count, Val(My.Computer.Registry.LocalMachine.CreateSubKey(TWITTER_ACCESS_REG).GetValue("MaxTwitterRequestsPerQuarterHour", 150)))
         ' Disabling and re-enabling restarts the countdown, so the new interval runs from now
         ' rather than from the last tick.
         tmrPoll.Enabled = False
@@ -343,7 +343,7 @@ Public Class frmMain
 
         ListFeeds()
 
-        tmrPoll.Interval = GetTimerDelay(_TwitterFeeds.Count, Val(My.Computer.Registry.LocalMachine.GetValue("SOFTWARE\PrinoVik\Myriad News v4\Capture\Twitter\MaxTwitterRequestsPerQuarterHour", 150)))
+        tmrPoll.Interval = GetTimerDelay(_TwitterFeeds.Count, Val(My.Computer.Registry.LocalMachine.CreateSubKey(TWITTER_ACCESS_REG).GetValue("MaxTwitterRequestsPerQuarterHour", 150)))
         tmrPoll.Enabled = False
         tmrPoll.Enabled = True
         ' Polls straight away so a new feed is checked without waiting a full interval. This also
@@ -477,6 +477,30 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
+    ''' Runs on the thread that tmrPoll_Tick starts, one poll at a time. Each feed's LastTweetID
+    ''' moves to each tweet sent, so the next poll starts after it.
+    ''' </summary>
+    Private Sub PollTwitterThread()
+        SyncLock _Twitter
+            _Busy = True
+            ___PSDebug.Append("Start PollTwitterThread", DebugMode.Normal, DebugIndent.Indent)
+            SetStatusCaption(TEXT_CHECK)
+
+            ' A copy, as the UI thread may change the list meanwhile
+            For Each feed As CTwitterPoll In _TwitterFeeds.ToArray
+                For Each tweet As CTwitter.QuareraTweet In _Twitter.GetTweetsSinceID(feed.ScreenName, feed.LastTweetID)
+                    PostTweetToWindow(tweet, feed.NotifyHWND)
+                    feed.LastTweetID = tweet.ID
+                Next
+            Next
+
+            SetStatusCaption(TEXT_IDLE)
+            ___PSDebug.Append("Finish PollTwitterThread", DebugMode.Normal, DebugIndent.Outdent)
+            _Busy = False
+        End SyncLock
+    End Sub
+
+    ''' <summary>
     ''' Returns False when there is no tweet or the target window is gone, and True once the message
     ''' is sent.
     ''' </summary>
@@ -566,7 +590,7 @@ Public Class frmMain
 
         Else
             ' Used when the key could not be opened for writing.
-            If balloon Then My.Computer.Registry.LocalMachine.SetValue("SOFTWARE\PrinoVik\Myriad News v4\Capture\Twitter\ShowBalloonTip", 0)
+            If balloon Then My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\" & TWITTER_ACCESS_REG, "ShowBalloonTip", 0)
 
         End If
 
@@ -575,8 +599,8 @@ Public Class frmMain
     Private Sub mnuResetCredentials_Click(sender As Object, e As EventArgs) Handles mnuResetCredentials.Click
         If MsgBox("Reset credentials ?" & vbLf & vbLf & "Receiving further Tweets will require re-authentication.", MsgBoxStyle.YesNo + MsgBoxStyle.Question) = MsgBoxResult.Yes Then
             '== Clear the credentials from the registry ==
-            Microsoft.Win32.Registry.LocalMachine.SetValue("SOFTWARE\PrinoVik\Myriad News v4\Capture\Twitter\AccessToken", "")
-            Microsoft.Win32.Registry.LocalMachine.SetValue("SOFTWARE\PrinoVik\Myriad News v4\Capture\Twitter\OAuthToken", "")
+            Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\" & TWITTER_ACCESS_REG, "AccessToken", "")
+            Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\" & TWITTER_ACCESS_REG, "OAuthToken", "")
 
             ' ReAuthorise is True because the stored tokens were just cleared.
             Call Authorise(True)
