@@ -202,7 +202,7 @@ Public Class ProgramTests
         Assert.EndsWith("HasImage=""0"" TweetText=""a {22}quote{22}""", client.Received(0))
         Dim image As String = GetStringSection2(client.Received(1), "ImageFilename", "=", False, " ", True)
         Assert.Contains("HasImage=""-1""", client.Received(1))
-        Assert.Equal("picture", IO.File.ReadAllText(image.Replace("\", "/")))
+        Assert.Equal("picture", IO.File.ReadAllText(image))
         Assert.Contains("TweetID=""5""", client.Received(2))
         Assert.Equal(3, _Main.lstLog.Items.Count)
         Assert.EndsWith("alice : a ""quote""", CStr(_Main.lstLog.Items(0)))
