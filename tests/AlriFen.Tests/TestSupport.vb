@@ -54,7 +54,7 @@ End Module
 
 ''' <summary>
 ''' Answers the program's dialogs as they open: the sign-in dialog with the PIN that Pin gives
-''' (Nothing: Cancel), and a message box with the button named by Answer.
+''' (Nothing: the right PIN, then Cancel), and a message box with the button named by Answer.
 ''' </summary>
 Public Class DialogAnswers
     Implements IDisposable
@@ -73,6 +73,7 @@ Public Class DialogAnswers
                 SignInDialogs += 1
                 Dim value As String = Pin()
                 If value Is Nothing Then
+                    signIn.txtPIN.Text = ShownPin()
                     signIn.btnCancel.PerformClick()
                 Else
                     signIn.txtPIN.Text = value
