@@ -4,7 +4,6 @@
 ' sender, for a message), CreatedAt in UTC as yyyy-MM-ddTHH:mm:ssZ, text, and for a status an
 ' optional media URL of a photo.
 
-
 Public Class TwitterContext
     Private ReadOnly _Authorizer As PinAuthorizer
 
