@@ -163,7 +163,7 @@ Public Class CTwitter
             Dim results = From tw In _TwitterContext.Status
                           Where tw.Type = StatusType.User And tw.IncludeRetweets = True And
                           tw.IncludeEntities = True And tw.ScreenName = UserName And
-                          CDbl(tw.StatusID) > SinceId
+                          CDec(tw.StatusID) > SinceId
                           Order By tw.CreatedAt Ascending
 
             ___PSDebug.Append("Enumerating Tweets")
@@ -260,8 +260,7 @@ Public Class CTwitter
         Dim strProgress As String = "Token:****, OAuthToken:****"
         ___PSDebug.EnterMethod(strProgress)
 
-        ' Tokens are written only to the machine-wide key, so a non-blank value left under the
-        ' legacy per-user key still wins on the next read.
+        ' Tokens are written only to the machine-wide key, which is read first.
         My.Computer.Registry.SetValue(TWITTER_ACCESS_REG, "AccessToken", _AccessToken)
         My.Computer.Registry.SetValue(TWITTER_ACCESS_REG, "OAuthToken", _OAuthToken)
 
@@ -272,16 +271,16 @@ Public Class CTwitter
         ___PSDebug.EnterMethod()
 
         ' Check the registry for the access token
-        _AccessToken = My.Computer.Registry.GetValue(TWITTER_ACCESS_LEGACY_REG, "AccessToken", "") & ""
-        ' The per-user legacy key is read first, and the machine-wide key is consulted only for a
-        ' token that is missing or blank there. Appending "" turns the Nothing returned for an
-        ' absent key into an empty string.
-        _OAuthToken = My.Computer.Registry.GetValue(TWITTER_ACCESS_LEGACY_REG, "OAuthToken", "") & ""
+        _AccessToken = My.Computer.Registry.GetValue(TWITTER_ACCESS_REG, "AccessToken", "") & ""
+        ' The machine-wide key, where tokens are saved, is read first, and the per-user legacy key
+        ' is consulted only for a token that is missing or blank there. Appending "" turns the
+        ' Nothing returned for an absent key into an empty string.
+        _OAuthToken = My.Computer.Registry.GetValue(TWITTER_ACCESS_REG, "OAuthToken", "") & ""
         If String.IsNullOrEmpty(_AccessToken.Trim) Then
-            _AccessToken = My.Computer.Registry.GetValue(TWITTER_ACCESS_REG, "AccessToken", "") & ""
+            _AccessToken = My.Computer.Registry.GetValue(TWITTER_ACCESS_LEGACY_REG, "AccessToken", "") & ""
         End If
         If String.IsNullOrEmpty(_OAuthToken.Trim) Then
-            _OAuthToken = My.Computer.Registry.GetValue(TWITTER_ACCESS_REG, "OAuthToken", "") & ""
+            _OAuthToken = My.Computer.Registry.GetValue(TWITTER_ACCESS_LEGACY_REG, "OAuthToken", "") & ""
         End If
 
         ___PSDebug.ExitMethod()
@@ -352,7 +351,9 @@ Public Class CTwitter
             strProgress = "Error downloading file : " & ex.Message
             ___PSDebug.Append(strProgress)
             LocalPath = ""
+            IO.File.Delete(FileName)
         End Try
+        WebClient.Dispose()
 
         ___PSDebug.ExitMethod(LocalPath)
         Return LocalPath

@@ -88,9 +88,6 @@ Public Class frmMain
         ctxMenu = New ContextMenu
         ctxMenu.MenuItems.Add(New MenuItem("Open " & My.Application.Info.Title, Sub() RestoreWindow()))
         ctxMenu.MenuItems.Add(New MenuItem("Exit", Sub()
-                                                       notMain.Visible = False
-                                                       notMain.Dispose()
-
                                                        mnuExit_Click(Me, EventArgs.Empty)
                                                    End Sub))
 
@@ -161,7 +158,12 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuExit_Click(sender As Object, e As EventArgs) Handles mnuExit.Click
-        If MsgBox("Are you sure you wish to quit this application ?", MsgBoxStyle.YesNo + MsgBoxStyle.Question) = MsgBoxResult.Yes Then Application.Exit()
+        If MsgBox("Are you sure you wish to quit this application ?", MsgBoxStyle.YesNo + MsgBoxStyle.Question) = MsgBoxResult.Yes Then
+            ' The tray icon goes only once the user has said Yes, so after No it still restores the window
+            notMain.Visible = False
+            notMain.Dispose()
+            Application.Exit()
+        End If
 
     End Sub
 

@@ -133,6 +133,12 @@ Public Class ProgramTests
         Assert.Equal("Authentication failure", _Main.lblStatusPanel.Text)
         ' The next start is not signed in
         Assert.Equal("", New CTwitter().AccessToken)
+
+        ' Signing in again gives the next start the new tokens, not ones left under the old per-user key
+        Microsoft.Win32.Registry.SetValue(TWITTER_KEY.Replace("HKEY_LOCAL_MACHINE", "HKEY_CURRENT_USER"), "AccessToken", "old")
+        _Answers.Pin = AddressOf ShownPin
+        _Main.mnuAuthorise.PerformClick()
+        Assert.Equal(Microsoft.Win32.Registry.GetValue(TWITTER_KEY, "AccessToken", ""), New CTwitter().AccessToken)
     End Sub
 
     <Fact>
@@ -267,9 +273,16 @@ Public Class ProgramTests
         Assert.Equal(2, _Answers.MessageBoxes)
         Assert.False(_Main.IsDisposed)
 
-        _Answers.Answer = "Yes"
+        ' No from the tray's Exit leaves the tray icon to restore the window
+        _Main.WindowState = FormWindowState.Minimized
+        Assert.True(Pump(Function() _Main.notMain.Visible))
         _Main.notMain.ContextMenu.MenuItems(1).PerformClick()
         Assert.Equal(3, _Answers.MessageBoxes)
+        Assert.True(_Main.notMain.Visible)
+
+        _Answers.Answer = "Yes"
+        _Main.notMain.ContextMenu.MenuItems(1).PerformClick()
+        Assert.Equal(4, _Answers.MessageBoxes)
         Assert.True(_Main.IsDisposed)
     End Sub
 End Class
