@@ -260,7 +260,7 @@ Public Class frmMain
             ' to maxPollTime.
             On Error Resume Next
             freq = MaxRequests / NumFeeds '== How many requests can we make per feed every 15 minutes ? ==
-            delay = 900000 / freq
+            delay = quarterHour / freq
             delay = Math.Max(minPollTime, delay)
             If Err.Number <> 0 Then delay = maxPollTime
         End If
