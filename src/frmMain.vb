@@ -306,7 +306,7 @@ Public Class frmMain
     Private Sub AddTwitterFeed(ByVal strScreenName As String, ByVal NotifyHWND As Integer, ByVal LastTweetID As String)
         '== Clean the screen name ==
         Dim alreadyExists As Boolean = False
-        Dim lngLastTweetID As Decimal
+        Dim decLastTweetID As Decimal
         Dim a As Long
 
         ___PSDebug.Append("Start AddTwitterFeed - ScreenName:" & strScreenName & ",LastTweetID:" & LastTweetID, DebugMode.Normal, DebugIndent.Indent)
@@ -332,8 +332,8 @@ Public Class frmMain
             ___PSDebug.Append("Adding " & strScreenName & " to list", DebugMode.Normal, DebugIndent.None)
             ' The ID is parsed as Decimal so large tweet IDs fit. A missing or unparseable ID
             ' gives 0.
-            If Decimal.TryParse(LastTweetID, lngLastTweetID) Then
-                _TwitterFeeds.Add(New CTwitterPoll(strScreenName, NotifyHWND, lngLastTweetID))
+            If Decimal.TryParse(LastTweetID, decLastTweetID) Then
+                _TwitterFeeds.Add(New CTwitterPoll(strScreenName, NotifyHWND, decLastTweetID))
             Else
                 _TwitterFeeds.Add(New CTwitterPoll(strScreenName, NotifyHWND, 0))
             End If
